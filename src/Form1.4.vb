@@ -322,9 +322,10 @@ Partial Public Class Form1
 
         ' Hook up the Elapsed event for the timer.
         AddHandler myStorageTimer.Elapsed, AddressOf StorageTimeout
-        ' Raised every 60 s until stopped. No SynchronizingObject is set, so Elapsed comes on a
-        ' thread-pool thread.
+        ' Raised every 60 s until stopped, on the form's thread (SynchronizingObject), since the
+        ' handler touches controls.
         myStorageTimer.AutoReset = True
+        myStorageTimer.SynchronizingObject = Me
 
         ' Create a timer with a ten seconds interval.
         myReadingTimer = New System.Timers.Timer(10000)
@@ -333,6 +334,7 @@ Partial Public Class Form1
         AddHandler myReadingTimer.Elapsed, AddressOf ReadingTimeout
         ' Fires once, 10 s after each Start, and must be started again for the next timeout.
         myReadingTimer.AutoReset = False
+        myReadingTimer.SynchronizingObject = Me
 
         AddHandler myRMP.MsgReceived, AddressOf MsgReceived
         AddHandler myRMP.MsgSent, AddressOf MsgSent
@@ -566,6 +568,22 @@ Partial Public Class Form1
         End If
     End Sub
 
+    ''' <summary>
+    ''' True when the counter's storage file exists and can't be opened for writing, because
+    ''' another program holds it.
+    ''' </summary>
+    Private Function RetStoreFileIsOpen(ByVal sAlias As String) As Boolean
+        Dim sFile As String = PathXml & "\" & sAlias & ".csv"
+        If Not File.Exists(sFile) Then Return False
+        Try
+            Dim myStream As New FileStream(sFile, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
+            myStream.Close()
+        Catch
+            Return True
+        End Try
+        Return False
+    End Function
+
     Private Sub SetLabels()
         ToolTip1.AutoPopDelay = 5000
         ToolTip1.InitialDelay = 200
@@ -730,6 +748,32 @@ Partial Public Class Form1
         End Try
         Return True
     End Function
+
+    ''' <summary>
+    ''' Raised by myStorageTimer, and called by btnStart once: storage with the advanced settings
+    ''' becomes active when the start time is reached.
+    ''' </summary>
+    Private Sub StorageTimeout(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
+        If bStorageWithTimer And Not bStorageActive And Now >= pickerStartTime.Value Then
+            bStorageActive = True
+            lblStorageState.Text = myMsg.sStorageActive
+            myStorageTimer.Stop()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Appends date;time; and the line to the counter's CSV file, &lt;alias&gt;.csv in PathXml. A new
+    ''' file starts with the header of the counter's type.
+    ''' </summary>
+    Private Sub StoreCsv(ByVal sLine As String, ByVal sAlias As String)
+        Dim sFile As String = PathXml & "\" & sAlias & ".csv"
+        Dim bNewFile As Boolean = Not File.Exists(sFile)
+        myLastStorage = Now
+        Dim writer As StreamWriter = File.AppendText(sFile)
+        If bNewFile Then writer.WriteLine(sStorageHeaders(myRMP.CounterType))
+        writer.WriteLine(Format(myLastStorage, "dd/MM/yyyy") & ";" & Format(myLastStorage, "HH:mm:ss") & ";" & sLine)
+        writer.Close()
+    End Sub
 
     Private Sub UpdateStatus(ByVal t As String)
         lstStatus.Items.Add(t)

@@ -185,6 +185,9 @@ Partial Public Class Form1
     Friend WithEvents listSetStop As System.Windows.Forms.ComboBox
     Friend WithEvents picIskra As System.Windows.Forms.PictureBox
     Friend WithEvents picSiemens As System.Windows.Forms.PictureBox
+    Friend WithEvents picDordanor As System.Windows.Forms.PictureBox
+    Friend WithEvents picAlsara As System.Windows.Forms.PictureBox
+    Friend WithEvents picLanvovex As System.Windows.Forms.PictureBox
     Friend WithEvents listTestProtocol As System.Windows.Forms.ComboBox
     Friend WithEvents boxTestModbus As System.Windows.Forms.GroupBox
     Friend WithEvents txtSeconds As System.Windows.Forms.TextBox
