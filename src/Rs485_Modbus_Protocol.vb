@@ -771,6 +771,7 @@ Public Class Rs485_Modbus_Protocol
         ' non-numeric baud string fails CInt inside the Try and is reported as OPEN_COM_FAILED.
         ' Parity or stop-bit text other than the listed values leaves the Rs232 setting unchanged.
         moRS232 = New Rs232()
+        COMPort = nPort
 
         Try
             ' Open port

@@ -58,11 +58,50 @@ Public Class FormHarness
         Return True
     End Function
 
+    ''' <summary>Shows the button's tab page, as a user would, and clicks it.</summary>
+    Public Sub Click(ByVal myButton As Button)
+        Dim myParent As Control = myButton.Parent
+        Do Until TypeOf myParent Is TabPage
+            myParent = myParent.Parent
+        Loop
+        Form.TabControl1.SelectedTab = myParent
+        myButton.PerformClick()
+    End Sub
+
+    ''' <summary>New, alias and ID, Add, as a user adds a counter.</summary>
+    Public Sub AddCounter(ByVal sAlias As String, ByVal sID As String)
+        Click(Form.btnNewCounter)
+        Form.txtAliasName.Text = sAlias
+        Form.txtCounterID.Text = sID
+        Click(Form.btnNewCounter)
+    End Sub
+
+    Public Sub Tick(ByVal sAlias As String)
+        Form.listPoll.SelectedItem = sAlias
+        Form.listPoll.SetItemChecked(Form.listPoll.SelectedIndex, True)
+    End Sub
+
+    ''' <summary>Start with a one-second interval; waits for the readings of sAlias.</summary>
+    Public Function PollOnce(ByVal sAlias As String) As Boolean
+        Form.txtPollTimeout.Text = "1"
+        Click(Form.btnRead)
+        Return WaitFor(Function() Form.lblCurCounter.Text.Contains(sAlias) And Form.lstReadings.Items.Count > 0, 20)
+    End Function
+
+    ''' <summary>The value shown in lstReadings for a quantity, or Nothing.</summary>
+    Public Function Reading(ByVal sQuantity As String) As String
+        For Each sLine As String In Form.lstReadings.Items
+            If sLine.StartsWith(sQuantity.PadRight(46)) Then Return sLine.Substring(46)
+        Next
+        Return Nothing
+    End Function
+
     Public Function LastMessage() As String
         Return If(Messages.Count > 0, Messages.Last(), "")
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If Form.btnRead.Text = "Stop" Then Click(Form.btnRead)
         Form.Close()
         myTimer.Stop()
         Form.Dispose()
@@ -86,7 +125,7 @@ Public Class SerialLine
     Public Sub New(ParamArray sDevices() As String)
         Dim sOther As String = PTY & "DEV"
         If sDevices.Length > 0 Then
-            sOther = "EXEC:mono\ " & Path.Combine(Path.GetDirectoryName(GetType(SerialLine).Assembly.Location), "CounterSimulator.exe") & "\ " & String.Join("\ ", sDevices).Replace(":", "\:")
+            sOther = """EXEC:mono " & Path.GetFullPath("CounterSimulator.exe") & " " & String.Join(" ", sDevices).Replace(":", "\:") & """"
         End If
         File.Delete("COM1")
         File.Delete("DEV")
