@@ -38,7 +38,7 @@ Partial Public Class Form1
                     End If
                 End If
                 'update xml
-                If Not UpdateCountersXml(2, CType(listCounters.SelectedItem, String), txtCounterID.Text, rbtnRs485.Checked, "No") Then
+                If Not UpdateCountersXml(2, CType(listCounters.SelectedItem, String), txtCounterID.Text, rbtnRs485.Checked, sCounterPoll) Then
                     Return
                 End If
                 MsgBox(myMsg.GetString(10), MsgBoxStyle.Information)
