@@ -601,6 +601,58 @@ Partial Public Class Form1
         End If
 
     End Sub
+    ''' <summary>
+    ''' Storage of the readings to CSV: at once on every reading, or with the advanced settings every
+    ''' txtSeconds seconds from the start time (StorageTimeout) to the stop time (ReadingTimeout).
+    ''' </summary>
+    Private Sub btnStart_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStart.Click
+
+        If chkAdvancedStorage.Checked Then
+            For j As Integer = 0 To txtSeconds.Text.Length - 1
+                If Not (Char.IsNumber(txtSeconds.Text.Chars(j))) Then
+                    MsgBox(myMsg.GetString(20), MsgBoxStyle.Critical)
+                    Return
+                End If
+            Next
+            If txtSeconds.Text = "" OrElse CInt(txtSeconds.Text) = 0 Or CInt(txtSeconds.Text) > 3600 Then
+                MsgBox(myMsg.GetString(20), MsgBoxStyle.Critical)
+                Return
+            End If
+            If pickerStopTime.Value <= pickerStartTime.Value Or pickerStopTime.Value <= Now Then
+                MsgBox(myMsg.GetString(33), MsgBoxStyle.Critical)
+                Return
+            End If
+            bStorageWithTimer = True
+            myHashStorage.Clear()
+            myStorageTimer.Start()
+            StorageTimeout(Nothing, Nothing)
+        Else
+            bStorageActive = True
+            lblStorageState.Text = myMsg.sStorageActive
+        End If
+        btnStart.Enabled = False
+        btnStop.Enabled = True
+        chkAdvancedStorage.Enabled = False
+
+    End Sub
+    Private Sub btnStop_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnStop.Click
+
+        myStorageTimer.Stop()
+        bStorageActive = False
+        bStorageWithTimer = False
+        btnStart.Enabled = True
+        btnStop.Enabled = False
+        chkAdvancedStorage.Enabled = True
+        lblStorageState.Text = myMsg.sStorageInactive
+
+    End Sub
+    Private Sub chkAdvancedStorage_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkAdvancedStorage.CheckedChanged
+
+        For Each myControl As Control In New Control() {lblStartStorage, pickerStartTime, lblStopStorage, pickerStopTime, lblStorageTimeout, txtSeconds}
+            myControl.Enabled = chkAdvancedStorage.Checked
+        Next
+
+    End Sub
     Private Sub btnResetEnergy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnResetEnergy.Click
 
         If vbOK = MsgBox(myMsg.GetString(22), MsgBoxStyle.Question + MsgBoxStyle.OkCancel) Then
