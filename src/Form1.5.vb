@@ -601,6 +601,80 @@ Partial Public Class Form1
         End If
 
     End Sub
+    Private Sub btnSetSend_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnSetSend.Click
+
+        If vbOK = MsgBox(myMsg.GetString(34), MsgBoxStyle.Question + MsgBoxStyle.OkCancel) Then
+            If Not myRMP.CheckModbusAddress(txtSetAddress.Text) Then
+                MsgBox(myRMP.GetErrorMessage, MsgBoxStyle.Critical)
+                Return
+            End If
+            SendCommand(Rs485_Modbus_Protocol.Protocols.CONFIG, Function() myRMP.SendModbusConfiguration(rbtnSetModbusRTU.Checked, _
+                txtSetAddress.Text, listSetSpeed.Text, listSetParity.Text, listSetStop.Text), 35)
+        End If
+
+    End Sub
+    ''' <summary>
+    ''' Opens the port, sets the protocol, runs the command and shows its message (nMessage when it
+    ''' succeeds), then closes the port.
+    ''' </summary>
+    Private Sub SendCommand(ByVal nProtocol As Rs485_Modbus_Protocol.Protocols, ByVal myCommand As Func(Of Boolean), ByVal nMessage As Integer)
+
+        Cursor.Current = Cursors.WaitCursor
+        TabControl1.Refresh()
+        If myRMP.OpenComPort(listCOMPort.SelectedIndex, listCOMBaudRate.Text, listCOMParity.Text, listCOMStopBits.Text) Then
+            myRMP.Protocol = nProtocol
+            If myCommand() Then
+                MsgBox(myMsg.GetString(nMessage), MsgBoxStyle.Information)
+            Else
+                MsgBox(myRMP.GetErrorMessage, MsgBoxStyle.Critical)
+            End If
+            myRMP.CloseComPort()
+        Else
+            MsgBox(myRMP.GetErrorMessage, MsgBoxStyle.Critical)
+        End If
+        Cursor.Current = Cursors.Default
+
+    End Sub
+    ''' <summary>
+    ''' The chosen counter's ID under the label of the current protocol; the command boxes that fit
+    ''' it are enabled.
+    ''' </summary>
+    Private Sub listCmdCounters_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles listCmdCounters.SelectedIndexChanged
+
+        If listCmdCounters.SelectedIndex = -1 Then Return
+        lblSettingsID.Text = IIf(rbtnRs485.Checked, myMsg.sCounterID, myMsg.sModbusAddress) & ": " & CStr(myHashCounters.Item(listCmdCounters.SelectedItem))
+        boxEnergy.Enabled = True
+        boxChip.Enabled = True
+        boxSetModbus.Enabled = rbtnModbus.Checked
+
+    End Sub
+    Private Sub chkEnergy_CheckedChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles chkActive.CheckedChanged, chkReactive.CheckedChanged
+
+        btnResetEnergy.Enabled = chkActive.Checked Or chkReactive.Checked
+
+    End Sub
+    Private Sub DiagCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles DiagCopy.Click
+
+        CopyList(lstStatus)
+
+    End Sub
+    Private Sub ReadingsCopy_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ReadingsCopy.Click
+
+        CopyList(lstReadings)
+
+    End Sub
+    ''' <summary>
+    ''' Puts the lines of the list on the clipboard, one per line; an empty list leaves it as it is.
+    ''' </summary>
+    Private Sub CopyList(ByVal myList As ListBox)
+
+        Dim sb As New System.Text.StringBuilder
+        For Each sLine As String In myList.Items
+            sb.AppendLine(sLine)
+        Next
+        If sb.Length > 0 Then Clipboard.SetText(sb.ToString())
+
+    End Sub
     ''' <summary>
     ''' Storage of the readings to CSV: at once on every reading, or with the advanced settings every
     ''' txtSeconds seconds from the start time (StorageTimeout) to the stop time (ReadingTimeout).

@@ -86,6 +86,7 @@ Public Class UserMessages
         "La cartella dei dati indicata nel registro non esiste", _
         "Un file di memorizzazione è aperto in un altro programma: chiuderlo prima", _
         "L'ora di fine deve essere successiva all'ora di inizio e all'ora attuale", _
+        "Inviare la configurazione Modbus?", _
         "Configurazione Modbus inviata", _
         "Formato dei valori cambiato", _
         "Registro scritto", _
@@ -120,6 +121,7 @@ Public Class UserMessages
         "The data folder named in the registry does not exist", _
         "A storage file is open in another program: close it first", _
         "The stop time must be later than the start time and than now", _
+        "Send the Modbus configuration?", _
         "Modbus configuration sent", _
         "Value format changed", _
         "Register written", _

@@ -32,4 +32,16 @@ Public Class ProtocolTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub WriteOfARegisterTheDeviceLacksIsRefused()
+        Using myLine As New SerialLine("12:1")
+            Dim myRMP As New SocketServer.Rs485_Modbus_Protocol
+            Assert.True(myRMP.OpenComPort(0, "19200", "None", "1"))
+            myRMP.Protocol = Protocols.MODBUS_RTU
+            Assert.False(myRMP.ModbusWriteSingleRegister("12", 4200, 1))
+            myRMP.CloseComPort()
+            Assert.Equal(ErrCodes.INVALID_REGISTER_ADDRESS, CType(myRMP.ErrorCode, ErrCodes))
+        End Using
+    End Sub
+
 End Class
