@@ -8,9 +8,7 @@ Public Class CopyAndClientTests
     Public Sub CopyItemsPutTheListsLinesOnTheClipboard()
         Using myLine As New SerialLine("5:4"), h As New FormHarness()
             h.Form.rbtnRs485.Checked = True
-            h.AddCounter("Meter5", "5")
-            h.Tick("Meter5")
-            Assert.True(h.PollOnce("Meter5"))
+            Assert.True(h.AddAndPoll("Meter5", "5"))
             h.Click(h.Form.btnRead)
             h.Form.ReadingsCopy.PerformClick()
             Assert.Equal(h.Form.lstReadings.Items.Cast(Of String), Clipboard.GetText().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries))

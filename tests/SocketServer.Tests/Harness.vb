@@ -88,6 +88,13 @@ Public Class FormHarness
         Return WaitFor(Function() Form.lblCurCounter.Text.Contains(sAlias) And Form.lstReadings.Items.Count > 0, 20)
     End Function
 
+    ''' <summary>Adds the counter, ticks it and polls it.</summary>
+    Public Function AddAndPoll(ByVal sAlias As String, ByVal sID As String) As Boolean
+        AddCounter(sAlias, sID)
+        Tick(sAlias)
+        Return PollOnce(sAlias)
+    End Function
+
     ''' <summary>The value shown in lstReadings for a quantity, or Nothing.</summary>
     Public Function Reading(ByVal sQuantity As String) As String
         For Each sLine As String In Form.lstReadings.Items

@@ -24,9 +24,7 @@ Public Class PollingTests
         Using myLine As New SerialLine("12:1"), h As New FormHarness(bProduction:=True)
             h.Form.rbtnRs485.Checked = True
             h.Form.rbtnProtOldRs485.Checked = True
-            h.AddCounter("Old12", "12")
-            h.Tick("Old12")
-            Assert.True(h.PollOnce("Old12"))
+            Assert.True(h.AddAndPoll("Old12", "12"))
             Assert.Equal(35, h.Form.lstReadings.Items.Count)
             Assert.Equal({12.25, 230.5, 400.5, 50}, {CDbl(h.Reading("Active power L1 (kW)")), CDbl(h.Reading("Voltage L1-N (V)")), CDbl(h.Reading("Voltage L1-L2 (V)")), CDbl(h.Reading("Frequency (Hz)"))})
         End Using
@@ -35,9 +33,7 @@ Public Class PollingTests
     <Fact>
     Public Sub ModbusRtuPollShowsTheValuesOfASinglePhaseEnergyCounter()
         Using myLine As New SerialLine("5:4"), h As New FormHarness()
-            h.AddCounter("Meter5", "5")
-            h.Tick("Meter5")
-            Assert.True(h.PollOnce("Meter5"))
+            Assert.True(h.AddAndPoll("Meter5", "5"))
             Assert.Equal("Counter: Meter5 - Single phase energy counter", h.Form.lblCurCounter.Text)
             Assert.Equal(13, h.Form.lstReadings.Items.Count)
             Assert.Equal({15.0, 2, 5.25, 2.75}, {CDbl(h.Reading("Fw version")), CDbl(h.Reading("Tariff")), CDbl(h.Reading("Active power L1 (kW)")), CDbl(h.Reading("Reactive power L1 (kVAR)"))})
@@ -49,9 +45,7 @@ Public Class PollingTests
     Public Sub ModbusAsciiPollShowsTheValuesOfAThreePhaseMulticounter()
         Using myLine As New SerialLine("12:1"), h As New FormHarness()
             h.Form.rbtnProtModbusAscii.Checked = True
-            h.AddCounter("Meter12", "12")
-            h.Tick("Meter12")
-            Assert.True(h.PollOnce("Meter12"))
+            Assert.True(h.AddAndPoll("Meter12", "12"))
             Assert.Equal("Counter: Meter12 - Three phase multicounter", h.Form.lblCurCounter.Text)
             Assert.Equal(61, h.Form.lstReadings.Items.Count)
             Assert.Equal({1.0, 13, 7, 230.5, 4, 0.95, 50}, {CDbl(h.Reading("Tariff")), CDbl(h.Reading("Active power Total (kW)")), _

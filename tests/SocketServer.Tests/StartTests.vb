@@ -13,6 +13,8 @@ Public Class StartTests
             h.Form.TabControl1.SelectedTab = h.Form.tabSettings
             Assert.False(h.Form.boxTestModbus.Visible)
             Assert.False(h.Form.boxChip.Visible)
+            h.Form.TabControl1.SelectedTab = h.Form.tabCommunication
+            Assert.False(h.Form.rbtnProtOldRs485.Visible)
         End Using
         Using h As New FormHarness(False, "it-IT", True)
             Assert.Equal({"Contatori", "Comunicazione", "Impostazioni", "Avvia"}, {h.Form.tabCounters.Text, h.Form.tabCommunication.Text, h.Form.tabSettings.Text, h.Form.btnRead.Text})
@@ -21,6 +23,8 @@ Public Class StartTests
             Assert.True(h.Form.boxChip.Visible)
             h.Form.TabControl1.SelectedTab = h.Form.tabCommunication
             Assert.True(h.Form.rbtnProtOldRs485.Visible)
+            h.Form.TabControl1.SelectedTab = h.Form.tabProduction
+            Assert.True(h.Form.boxProduction.Visible)
         End Using
     End Sub
 

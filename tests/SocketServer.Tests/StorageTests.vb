@@ -4,9 +4,7 @@ Public Class StorageTests
 
     Private Shared Function StartPolling(ByVal h As FormHarness) As Boolean
         h.Form.rbtnRs485.Checked = True
-        h.AddCounter("Meter5", "5")
-        h.Tick("Meter5")
-        Return h.PollOnce("Meter5")
+        Return h.AddAndPoll("Meter5", "5")
     End Function
 
     <Fact>
