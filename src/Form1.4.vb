@@ -573,7 +573,7 @@ Partial Public Class Form1
     ''' another program holds it.
     ''' </summary>
     Private Function RetStoreFileIsOpen(ByVal sAlias As String) As Boolean
-        Dim sFile As String = PathXml & "\" & sAlias & ".csv"
+        Dim sFile As String = StoreFile(sAlias)
         If Not File.Exists(sFile) Then Return False
         Try
             Dim myStream As New FileStream(sFile, FileMode.Open, FileAccess.Write, FileShare.ReadWrite)
@@ -762,11 +762,11 @@ Partial Public Class Form1
     End Sub
 
     ''' <summary>
-    ''' Appends date;time; and the line to the counter's CSV file, &lt;alias&gt;.csv in PathXml. A new
-    ''' file starts with the header of the counter's type.
+    ''' Appends date;time; and the line to the counter's CSV file. A new file starts with the header
+    ''' of the counter's type.
     ''' </summary>
     Private Sub StoreCsv(ByVal sLine As String, ByVal sAlias As String)
-        Dim sFile As String = PathXml & "\" & sAlias & ".csv"
+        Dim sFile As String = StoreFile(sAlias)
         Dim bNewFile As Boolean = Not File.Exists(sFile)
         myLastStorage = Now
         Dim writer As StreamWriter = File.AppendText(sFile)
@@ -774,6 +774,13 @@ Partial Public Class Form1
         writer.WriteLine(Format(myLastStorage, "dd/MM/yyyy") & ";" & Format(myLastStorage, "HH:mm:ss") & ";" & sLine)
         writer.Close()
     End Sub
+
+    ''' <summary>
+    ''' The counter's storage file: &lt;alias&gt;.csv in PathXml.
+    ''' </summary>
+    Private Function StoreFile(ByVal sAlias As String) As String
+        Return PathXml & "\" & sAlias & ".csv"
+    End Function
 
     Private Sub UpdateStatus(ByVal t As String)
         lstStatus.Items.Add(t)
