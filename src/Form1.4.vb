@@ -770,7 +770,8 @@ Partial Public Class Form1
         Dim bNewFile As Boolean = Not File.Exists(sFile)
         myLastStorage = Now
         Dim writer As StreamWriter = File.AppendText(sFile)
-        If bNewFile Then writer.WriteLine(sStorageHeaders(myRMP.CounterType))
+        ' The old RS485 reply carries no counter type, so its file has no header.
+        If bNewFile And myRMP.Protocol <> Rs485_Modbus_Protocol.Protocols.OLD_RS485 Then writer.WriteLine(sStorageHeaders(myRMP.CounterType))
         writer.WriteLine(Format(myLastStorage, "dd/MM/yyyy") & ";" & Format(myLastStorage, "HH:mm:ss") & ";" & sLine)
         writer.Close()
     End Sub

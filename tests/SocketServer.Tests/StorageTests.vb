@@ -25,6 +25,21 @@ Public Class StorageTests
     End Sub
 
     <Fact>
+    Public Sub OldRs485StorageWritesValueLinesWithoutHeaderAndPollingGoesOn()
+        Using myLine As New SerialLine("5:4"), h As New FormHarness(bProduction:=True)
+            h.Click(h.Form.btnStart)
+            h.Form.rbtnRs485.Checked = True
+            h.Form.rbtnProtOldRs485.Checked = True
+            Assert.True(h.AddAndPoll("Meter5", "5"))
+            Assert.True(h.WaitFor(Function() File.Exists(CsvFile) AndAlso File.ReadAllLines(CsvFile).Length >= 2, 10))
+            Assert.Equal("Stop", h.Form.btnRead.Text)
+            h.Click(h.Form.btnRead)
+            Assert.Equal("Start", h.Form.btnRead.Text)
+            Assert.All(File.ReadAllLines(CsvFile), Sub(sLine) Assert.Matches("^\d\d/\d\d/\d{4};\d\d:\d\d:\d\d;([^;]*;){35}$", sLine))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub AdvancedStorageWritesAtTheIntervalInsideItsWindowOnly()
         Using myLine As New SerialLine("5:4"), h As New FormHarness()
             h.Form.chkAdvancedStorage.Checked = True
