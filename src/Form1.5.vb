@@ -306,7 +306,7 @@ Partial Public Class Form1
                 Return
             End If
         Next
-        If CInt(txtPollTimeout.Text) = 0 Or CInt(txtPollTimeout.Text) > 3600 Then
+        If txtPollTimeout.Text = "" OrElse CInt(txtPollTimeout.Text) = 0 OrElse CInt(txtPollTimeout.Text) > 3600 Then
             MsgBox(myMsg.GetString(20), MsgBoxStyle.Critical)
             Return
         End If
@@ -581,7 +581,7 @@ Partial Public Class Form1
                     Return
                 End If
             Next
-            If CInt(txtProdWatchDog.Text) > 999 Then
+            If txtProdWatchDog.Text = "" OrElse CInt(txtProdWatchDog.Text) > 999 Then
                 MsgBox(myMsg.GetString(20), MsgBoxStyle.Critical)
                 Return
             End If
@@ -688,7 +688,7 @@ Partial Public Class Form1
                     Return
                 End If
             Next
-            If txtSeconds.Text = "" OrElse CInt(txtSeconds.Text) = 0 Or CInt(txtSeconds.Text) > 3600 Then
+            If txtSeconds.Text = "" OrElse CInt(txtSeconds.Text) = 0 OrElse CInt(txtSeconds.Text) > 3600 Then
                 MsgBox(myMsg.GetString(20), MsgBoxStyle.Critical)
                 Return
             End If

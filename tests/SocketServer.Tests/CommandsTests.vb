@@ -74,9 +74,11 @@ Public Class CommandsTests
                 h.Click(h.Form.btnProdConfigura)
                 Assert.StartsWith("Product configuration done", h.LastMessage())
             Next
-            h.Form.txtProdWatchDog.Text = "1000"
-            h.Click(h.Form.btnProdConfigura)
-            Assert.StartsWith("Invalid value", h.LastMessage())
+            For Each sWatchDog As String In {"", "1000"}
+                h.Form.txtProdWatchDog.Text = sWatchDog
+                h.Click(h.Form.btnProdConfigura)
+                Assert.StartsWith("Invalid value", h.LastMessage())
+            Next
 
             h.Click(h.Form.btnChip)
             Assert.StartsWith("Interface protocol changed", h.LastMessage())

@@ -60,6 +60,10 @@ Public Class PollingTests
             h.Form.rbtnRs485.Checked = True
             h.AddCounter("Nobody", "9")
             h.Tick("Nobody")
+            h.Form.txtPollTimeout.Text = ""
+            h.Click(h.Form.btnRead)
+            Assert.StartsWith("Invalid value", h.LastMessage())
+            Assert.Equal("Start", h.Form.btnRead.Text)
             h.Form.txtPollTimeout.Text = "1"
             h.Click(h.Form.btnRead)
             Assert.Equal("COM1 port opening failed!", h.Form.lblComState.Text)

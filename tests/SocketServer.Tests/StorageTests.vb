@@ -44,7 +44,7 @@ Public Class StorageTests
         Using myLine As New SerialLine("5:4"), h As New FormHarness()
             h.Form.chkAdvancedStorage.Checked = True
             Assert.True(h.Form.txtSeconds.Enabled)
-            For Each sSeconds As String In {"x1", "0"}
+            For Each sSeconds As String In {"x1", "", "0"}
                 h.Form.txtSeconds.Text = sSeconds
                 h.Click(h.Form.btnStart)
                 Assert.StartsWith("Invalid value", h.LastMessage())
