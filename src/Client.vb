@@ -91,6 +91,7 @@ Public Class client
             'we received. Then we call BeginReceive() again, so that we can
             'handle any additional incoming bytes.
             If RecBytes <= 0 Then
+                mySessionTimer.Stop()
                 If (CDbl(TcpPort) = 4766) Then
                     RaiseEvent Disconnected(Me, "Client Disconnected (" & sRemoteIPAddress & ":" & nRemotePort & ")")
                 Else
@@ -111,6 +112,7 @@ Public Class client
             End If
         Catch ex As Exception
             'An error has occured: report the disconnection and close the socket.
+            mySessionTimer.Stop()
             If (CDbl(TcpPort) = 4766) Then
                 RaiseEvent Disconnected(Me, "Client Disconnected (" & sRemoteIPAddress & ":" & nRemotePort & ")")
             Else
@@ -154,8 +156,8 @@ Public Class client
 
     Private Sub SessionTimeout(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
         RaiseEvent Disconnected(Me, "Inactivity Timeout (" & sRemoteIPAddress & ":" & nRemotePort & ")")
-        myClient.Close()
         myClient.Shutdown(SocketShutdown.Both)
+        myClient.Close()
     End Sub
 
     Public Delegate Sub BuilderInvoker(ByVal t As String)

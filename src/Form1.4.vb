@@ -105,7 +105,7 @@ Partial Public Class Form1
         UpdateStatus(sDirection)
 
         Dim i As Integer
-        Dim sLine As String
+        Dim sLine As String = ""
 
         ' nLength, not the buffer length, bounds the dump. A received buffer can be larger than
         ' the bytes actually read, while sent buffers pass their full length.
@@ -420,7 +420,13 @@ Partial Public Class Form1
         Dim myRoot As Xml.XmlNode = myXMLdoc.DocumentElement
 
         ' Get at the specified counter
-        Dim myNode As Xml.XmlNode = myRoot.SelectSingleNode("counter[@ID='" & sAlias & "']")
+        Dim myNode As Xml.XmlNode = Nothing
+        For Each counterNode As Xml.XmlNode In myRoot.SelectNodes("counter")
+            If counterNode.Attributes("ID") IsNot Nothing AndAlso counterNode.Attributes("ID").Value = sAlias Then
+                myNode = counterNode
+                Exit For
+            End If
+        Next
 
         ' A missing counter leaves myNode as Nothing, so the first access throws and False is
         ' returned. If only a later element is missing, the ByRef values set before it keep their
@@ -521,8 +527,9 @@ Partial Public Class Form1
 
             ' Save first: myHashPoll still holds the Rs485 selection here. FillInPollList then
             ' clears it and reloads it from the file for Modbus, so swapping these two calls would
-            ' lose the user's Rs485 poll changes.
-            SetPolls("Rs485")                      ' Save poll flags of the Rs-485 counters
+            ' lose the user's Rs485 poll changes. At start the poll list is still empty and the
+            ' file's flags are kept.
+            If listPoll.Items.Count > 0 Then SetPolls("Rs485") ' Save poll flags of the Rs-485 counters
             FillInPollList()                    ' Fill in polls list
             FillInCounterLists()                ' Fill in combo boxes
         End If
@@ -562,7 +569,7 @@ Partial Public Class Form1
 
             ' Same order as the Modbus handler. The Modbus poll flags held in myHashPoll go to the
             ' file before FillInPollList replaces them with the Rs485 set.
-            SetPolls("Modbus")                     ' Save poll flags of the Modbus counters
+            If listPoll.Items.Count > 0 Then SetPolls("Modbus") ' Save poll flags of the Modbus counters
             FillInPollList()                    ' Fill in polls list
             FillInCounterLists()                ' Fill in combo boxes
         End If

@@ -298,7 +298,9 @@ Partial Public Class Form1
         Dim sCounter As String
 
         ' sCounter is the counter due at the next poll; it is used for the storage file check
-        ' below.
+        ' below. A counter unticked or removed since the last poll can leave the index past the
+        ' list's end; polling then starts again from the first counter.
+        If nPollIndex >= listDisplayReadings.Items.Count Then nPollIndex = 0
         sCounter = CType(listDisplayReadings.Items(nPollIndex), String)
         For j As Integer = 0 To txtPollTimeout.Text.Length - 1
             If Not (Char.IsNumber(txtPollTimeout.Text.Chars(j))) Then
@@ -385,7 +387,7 @@ Partial Public Class Form1
     ''' <summary>
     ''' Each tick polls one counter and then advances nPollIndex round-robin; with 3 counters the
     ''' order is 0, 1, 2, 0. The timer is re-armed at the end with the timeout in milliseconds, e.g.
-    ''' 5 becomes 5000.
+    ''' 5 becomes 5000. An index left past the end by a counter removed while polling goes back to 0.
     ''' </summary>
     Private Sub ReadingTimeout(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
@@ -394,6 +396,7 @@ Partial Public Class Form1
         Dim nCounter, nTypeCounter, nCounts As Integer
         Dim sLineForFile As String = Nothing
 
+        If nPollIndex >= listDisplayReadings.Items.Count Then nPollIndex = 0
         sCounter = CType(listDisplayReadings.Items(nPollIndex), String)
         sCntType = CType(myHashPoll(sCounter), String)
         ' Read stays disabled during the bus exchange and is re-enabled below whatever the result.

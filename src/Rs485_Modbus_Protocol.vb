@@ -536,9 +536,9 @@ Public Class Rs485_Modbus_Protocol
             moRS232.Write(myPollFrame)
             RaiseEvent MsgSent(myPollFrame, True)
         Else
-            ' The frame is 15 bytes: ':', five bytes as ten hex characters at 1 to 10, the LRC at
-            ' 11 and 12, then CR LF.
-            Dim myPollFrame(14) As Byte
+            ' The frame is 17 bytes: ':', the six bytes of the RTU frame as twelve hex characters
+            ' at 1 to 12, the LRC at 13 and 14, then CR LF.
+            Dim myPollFrame(16) As Byte
             Dim myHexFrame(10) As Byte
             Dim nIndex, i As Integer
 
@@ -549,19 +549,20 @@ Public Class Rs485_Modbus_Protocol
             myHexFrame(1) = MB_WRITE_SINGLE_REGISTER
             myHexFrame(2) = (MB_VALUE_FORMAT_ADR And &HFF00) >> 8
             myHexFrame(3) = (MB_VALUE_FORMAT_ADR And &HFF)
-            myHexFrame(4) = IIf(bFloat, 0, 1)
+            myHexFrame(4) = 0
+            myHexFrame(5) = IIf(bFloat, 0, 1)
 
             nIndex = 1
-            For i = 0 To 4
+            For i = 0 To 5
                 Hex2Ascii(myPollFrame(nIndex), myPollFrame(nIndex + 1), myHexFrame(i))
                 nIndex += 2
             Next
 
-            ' The LRC is computed over the five raw bytes, not over their hex characters.
-            Dim nLrc As Integer = ModbusAsciiLrc(myHexFrame, 0, 5)
-            Hex2Ascii(myPollFrame(11), myPollFrame(12), nLrc And &HFF)
-            myPollFrame(13) = &HD       'CR
-            myPollFrame(14) = &HA       'LF
+            ' The LRC is computed over the six raw bytes, not over their hex characters.
+            Dim nLrc As Integer = ModbusAsciiLrc(myHexFrame, 0, 6)
+            Hex2Ascii(myPollFrame(13), myPollFrame(14), nLrc And &HFF)
+            myPollFrame(15) = &HD       'CR
+            myPollFrame(16) = &HA       'LF
 
             moRS232.Write(myPollFrame)
             RaiseEvent MsgSent(myPollFrame, False)
@@ -671,8 +672,9 @@ Public Class Rs485_Modbus_Protocol
     Public Function GetValue(ByVal nIndex As Integer) As String
 
         ' Under the RS485 protocols nIndex is the sValues index itself. Under Modbus it is a
-        ' display row mapped through GetQuantityIndex. CONFIG returns Nothing.
-        If nIndex = OUT_OF_BOUND Then
+        ' display row mapped through GetQuantityIndex, and a row it can't map is out of bounds
+        ' too. CONFIG returns Nothing.
+        If nIndex = OUT_OF_BOUND Or ((Protocol = Protocols.MODBUS_RTU Or Protocol = Protocols.MODBUS_ASCII) AndAlso GetQuantityIndex(nIndex) = OUT_OF_BOUND) Then
             SetError(ErrCodes.INDEX_OUT_OF_BOUNDARY)
             Return ""
         End If
@@ -1429,9 +1431,8 @@ Public Class Rs485_Modbus_Protocol
         ' Calculate crc
         If Protocol = Protocols.MODBUS_ASCII Then
             nLrc = ModbusAsciiLrc(myBuffer, 0, nRead - 1)
-            ' The LRC is computed over every decoded byte before it. Only the low four bits of the
-            ' received and computed LRC are compared.
-            If (myBuffer(nRead - 1) And &HF) <> (nLrc And &HF) Then
+            ' The LRC is computed over every decoded byte before it and compared as a whole byte.
+            If myBuffer(nRead - 1) <> (nLrc And &HFF) Then
                 SetError(ErrCodes.CRC_ERROR)
                 Return False
             End If
@@ -1480,9 +1481,10 @@ Public Class Rs485_Modbus_Protocol
 
         Else
             ' Check NAK
-            If nRead = 5 And myBuffer(1) = MB_RSP_READ_NAK Then
+            If (nRead = 5 Or (Protocol = Protocols.MODBUS_ASCII And nRead = 4)) And myBuffer(1) = MB_RSP_READ_NAK Then
                 ' An exception reply to a read is exactly 5 bytes: address, 0x83, code and two CRC
-                ' bytes. Codes are handled as for writes.
+                ' bytes; under ASCII the decoded reply is 4, with one LRC byte. Codes are handled
+                ' as for writes.
                 Select Case myBuffer(2)
 
                     Case &H1

@@ -216,10 +216,9 @@ Module Program
     ' Request without its check bytes; the reply is returned without them too
     Private Function AnswerModbus(ByVal myFrame() As Byte, ByVal nLength As Integer) As Byte()
         Dim d As Device = FindDevice(myFrame(0))
-        If d Is Nothing OrElse nLength < 5 Then Return Nothing
+        If d Is Nothing OrElse nLength < 6 Then Return Nothing
         Dim nRegister As Integer = (CInt(myFrame(2)) << 8) Or myFrame(3)
-        ' A write of one byte (the ASCII frame of the value format) carries the value in byte 4
-        Dim nValue As Integer = If(nLength = 5, myFrame(4), (CInt(myFrame(4)) << 8) Or myFrame(5))
+        Dim nValue As Integer = (CInt(myFrame(4)) << 8) Or myFrame(5)
         Select Case myFrame(1)
             Case 3
                 If nRegister < MAP_START OrElse nValue = 0 OrElse nRegister + nValue > MAP_START + MAP_REGISTERS Then

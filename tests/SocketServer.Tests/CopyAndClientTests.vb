@@ -20,6 +20,7 @@ Public Class CopyAndClientTests
     <Theory>
     <InlineData(4766, "Client Disconnected (127.0.0.1:")>
     <InlineData(4800, "Lan Coupler Disconnected (127.0.0.1:")>
+    <InlineData(4767, "Lan Coupler Disconnected (127.0.0.1:")>
     Public Sub ClientRaisesWholeLinesSendsAndReportsTheClose(ByVal nPort As Integer, ByVal sDisconnected As String)
         Dim myListener As New TcpListener(IPAddress.Loopback, 0)
         myListener.Start()
@@ -46,7 +47,8 @@ Public Class CopyAndClientTests
             myPeer.Close()
             Assert.True(myEvents.TryTake(sEvent, 5000))
             Assert.StartsWith(sDisconnected, sEvent)
-            Assert.Equal(0, myEvents.Count)
+            ' On port 4767 the inactivity timer, 60 s, must not report the closed client again.
+            Assert.False(myEvents.TryTake(sEvent, If(nPort = 4767, 61000, 0)))
         End Using
     End Sub
 

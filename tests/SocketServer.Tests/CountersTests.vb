@@ -99,6 +99,7 @@ Public Class CountersTests
             Assert.True(h.Form.rbtnProtRs485.Checked)
             Assert.False(h.Form.listCOMBaudRate.Enabled)
             h.AddCounter("Rs485A", "A1")
+            h.Tick("Rs485A")
             h.Form.rbtnModbus.Checked = True
             Assert.Equal({"Modbus5"}, h.Form.listCounters.Items.Cast(Of String))
             h.Tick("Modbus5")
@@ -118,6 +119,7 @@ Public Class CountersTests
         Using h As New FormHarness(False)
             Assert.True(h.Form.rbtnRs485.Checked)
             Assert.Equal({"Rs485A"}, h.Form.listPoll.Items.Cast(Of String))
+            Assert.True(h.Form.listPoll.GetItemChecked(0))
         End Using
     End Sub
 

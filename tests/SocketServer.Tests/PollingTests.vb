@@ -16,6 +16,22 @@ Public Class PollingTests
             Assert.Equal("Counter: Meter12 - Three phase multicounter", h.Form.lblCurCounter.Text)
             Assert.Equal(61, h.Form.lstReadings.Items.Count)
             Assert.Equal({1.0, 230.5, 4, 50}, {CDbl(h.Reading("Tariff")), CDbl(h.Reading("Voltage L1-N (V)")), CDbl(h.Reading("Current L1 (A)")), CDbl(h.Reading("Frequency (Hz)"))})
+
+            ' Meter12, due next, is unticked while stopped, then removed while polling.
+            Assert.True(h.WaitFor(Function() h.Form.lblCurCounter.Text.Contains("Meter5"), 10))
+            h.Click(h.Form.btnRead)
+            h.Form.listPoll.SelectedItem = "Meter12"
+            h.Form.listPoll.SetItemChecked(h.Form.listPoll.SelectedIndex, False)
+            h.Form.lstReadings.Items.Clear()
+            Assert.True(h.PollOnce("Meter5"))
+            h.Click(h.Form.btnRead)
+            h.Tick("Meter12")
+            h.Form.lstReadings.Items.Clear()
+            Assert.True(h.PollOnce("Meter5"))
+            h.Form.listCounters.SelectedItem = "Meter12"
+            h.Click(h.Form.btnDeleteCounter)
+            h.Form.lstReadings.Items.Clear()
+            Assert.True(h.WaitFor(Function() h.Form.lstReadings.Items.Count > 0, 10))
         End Using
     End Sub
 
