@@ -672,9 +672,10 @@ Public Class Rs485_Modbus_Protocol
     Public Function GetValue(ByVal nIndex As Integer) As String
 
         ' Under the RS485 protocols nIndex is the sValues index itself. Under Modbus it is a
-        ' display row mapped through GetQuantityIndex, and a row it can't map is out of bounds
-        ' too. CONFIG returns Nothing.
-        If nIndex = OUT_OF_BOUND Or ((Protocol = Protocols.MODBUS_RTU Or Protocol = Protocols.MODBUS_ASCII) AndAlso GetQuantityIndex(nIndex) = OUT_OF_BOUND) Then
+        ' display row, mapped here through GetQuantityIndex; a row it can't map is out of bounds.
+        ' CONFIG returns Nothing.
+        If Protocol = Protocols.MODBUS_RTU Or Protocol = Protocols.MODBUS_ASCII Then nIndex = GetQuantityIndex(nIndex)
+        If nIndex = OUT_OF_BOUND Then
             SetError(ErrCodes.INDEX_OUT_OF_BOUNDARY)
             Return ""
         End If
@@ -685,10 +686,8 @@ Public Class Rs485_Modbus_Protocol
                 Return sValues(nIndex)
 
             Case Protocol = Protocols.MODBUS_RTU, Protocol = Protocols.MODBUS_ASCII
-                'Mi arriva l'LOv:
-                'lo converto in index di Modbus(sValues array) e 
-                'lo restituisco
-                Return sValues(GetQuantityIndex(nIndex))
+                ' nIndex was mapped to its sValues index above.
+                Return sValues(nIndex)
 
             Case Protocol = Protocols.CONFIG
                 'nothing to do 
