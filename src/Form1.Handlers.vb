@@ -15,9 +15,9 @@ Partial Public Class Form1
         ' Two-click flow: in the idle state (0) the first click unlocks the fields and enters
         ' modify state 2; the second click, in state 2, validates and saves. In add state 1 this
         ' button does nothing.
-        If nCPanelState = 0 Then
-            SetCPanelControls(2, True, False, True, True)
-        ElseIf nCPanelState = 2 Then
+        If nCPanelState = CPANEL_NEW Then
+            SetCPanelControls(CPANEL_CHANGE, True, False, True, True)
+        ElseIf nCPanelState = CPANEL_CHANGE Then
             If (txtAliasName.Text = "") Or (txtCounterID.Text = "") Then
                 MsgBox(myMsg.GetString(11), MsgBoxStyle.Critical)
             Else
@@ -38,12 +38,12 @@ Partial Public Class Form1
                     End If
                 End If
                 'update xml
-                If Not UpdateCountersXml(2, CType(listCounters.SelectedItem, String), txtCounterID.Text, rbtnRs485.Checked, sCounterPoll) Then
+                If Not UpdateCountersXml(XML_CHANGE, CType(listCounters.SelectedItem, String), txtCounterID.Text, rbtnRs485.Checked, sCounterPoll) Then
                     Return
                 End If
                 MsgBox(myMsg.GetString(10), MsgBoxStyle.Information)
                 CleanUpCounterPage()
-                Call SetCPanelControls(0, False, True, False, False)
+                Call SetCPanelControls(CPANEL_NEW, False, True, False, False)
                 'Read COnfiguration file for maybe poll tab updates
                 FillInCounterLists()
             End If
@@ -56,10 +56,10 @@ Partial Public Class Form1
     ''' </summary>
     Private Sub btnDeleteCounter_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnDeleteCounter.Click
 
-        If nCPanelState = 0 Then
+        If nCPanelState = CPANEL_NEW Then
             If vbOK = MsgBox(myMsg.GetString(14), MsgBoxStyle.Information + MsgBoxStyle.OkCancel) Then
                 'update xml
-                If Not UpdateCountersXml(0, CType(listCounters.SelectedItem, String), "", rbtnRs485.Checked, "") Then
+                If Not UpdateCountersXml(XML_REMOVE, CType(listCounters.SelectedItem, String), "", rbtnRs485.Checked, "") Then
                     Return
                 End If
                 'poll tab:
@@ -81,7 +81,7 @@ Partial Public Class Form1
                 FillInCounterLists()
             End If
         End If
-        SetCPanelControls(0, False, True, False, False)
+        SetCPanelControls(CPANEL_NEW, False, True, False, False)
         CleanUpCounterPage()
 
     End Sub
@@ -125,8 +125,8 @@ Partial Public Class Form1
 
         ' Same two-click flow as Change: from state 0 the first click enters add state 1 with
         ' cleared fields, and the next click validates and adds.
-        If nCPanelState = 0 Then
-            SetCPanelControls(1, True, True, True, False)
+        If nCPanelState = CPANEL_NEW Then
+            SetCPanelControls(CPANEL_ADD, True, True, True, False)
             CleanUpCounterPage()
             If rbtnModbus.Checked Then
                 txtCounterID.Text = "001"
@@ -143,12 +143,12 @@ Partial Public Class Form1
                     End If
                 End If
                 'update xml
-                If Not UpdateCountersXml(1, txtAliasName.Text, txtCounterID.Text, rbtnRs485.Checked, "No") Then
+                If Not UpdateCountersXml(XML_ADD, txtAliasName.Text, txtCounterID.Text, rbtnRs485.Checked, "No") Then
                     Return
                 End If
                 MsgBox(myMsg.GetString(13), MsgBoxStyle.Information)
                 Call CleanUpCounterPage()
-                Call SetCPanelControls(0, False, True, False, False)
+                Call SetCPanelControls(CPANEL_NEW, False, True, False, False)
                 'Read COnfiguration file for better Tab updating
                 FillInCounterLists()
                 ' The poll list is refilled only after an add.
@@ -169,7 +169,7 @@ Partial Public Class Form1
 
         txtAliasName.Text = CType(listCounters.SelectedItem, String)
         GetCounterRecord(CType(listCounters.SelectedItem, String), txtCounterID.Text, sCounterType, sCounterPoll)
-        Call SetCPanelControls(0, False, True, True, True)
+        Call SetCPanelControls(CPANEL_NEW, False, True, True, True)
 
     End Sub
     ''' <summary>
@@ -189,11 +189,11 @@ Partial Public Class Form1
         btnDeleteCounter.Enabled = bRemoveState
         btnChangeCounter.Enabled = bChangeState
         nCPanelState = nState
-        If nState = 1 Then
+        If nState = CPANEL_ADD Then
             btnNewCounter.Text = myMsg.btnAdd
             btnDeleteCounter.Text = myMsg.btnCancel
             btnChangeCounter.Text = myMsg.btnChange
-        ElseIf nState = 2 Then
+        ElseIf nState = CPANEL_CHANGE Then
             btnNewCounter.Text = myMsg.btnNew
             btnDeleteCounter.Text = myMsg.btnRemove
             btnChangeCounter.Text = myMsg.btnConfirm
@@ -222,7 +222,7 @@ Partial Public Class Form1
                 Doc.Load(CountersXml)
                 root = Doc.DocumentElement
                 'remove both for update and remove
-                If nAction = 0 Or nAction = 2 Then
+                If nAction = XML_REMOVE Or nAction = XML_CHANGE Then
                     node = Nothing
                     For Each counterNode As XmlNode In root.SelectNodes("counter")
                         If counterNode.Attributes("ID") IsNot Nothing AndAlso counterNode.Attributes("ID").Value = sAlias Then
@@ -234,7 +234,7 @@ Partial Public Class Form1
                 End If
 
                 'only for add action
-                If nAction = 1 Then
+                If nAction = XML_ADD Then
                     ' The duplicate alias check runs only on add and compares sAlias with the
                     ' first attribute of each child node; a duplicate shows message 12 and returns
                     ' before anything is saved.
@@ -248,7 +248,7 @@ Partial Public Class Form1
 
                 ' Each counter is stored as an element with an ID attribute holding the alias and
                 ' child elements id, type (Rs485 or Modbus) and poll.
-                If nAction = 2 Or nAction = 1 Then
+                If nAction = XML_CHANGE Or nAction = XML_ADD Then
                     element = Doc.CreateElement("counter")
                     root.AppendChild(element)
                     sNameSpace = element.GetNamespaceOfPrefix("ID")
@@ -268,7 +268,7 @@ Partial Public Class Form1
                     innerElement = Doc.CreateElement("poll")
                     ' A new counter always starts with poll "No"; a modify writes sPoll as passed
                     ' in.
-                    If nAction = 1 Then
+                    If nAction = XML_ADD Then
                         innerElement.InnerXml = "No"
                         'in modify mode I must take the same poll status of counter before 
                     Else
@@ -463,9 +463,9 @@ Partial Public Class Form1
                 lblComState.Text = myRMP.GetErrorMessage
             End If
         Else
-            ' Error code 1 also sets the status to "No Answer"; every failure shows the protocol
+            ' NO_ANSWER also sets the status to "No Answer"; every failure shows the protocol
             ' error text.
-            If myRMP.ErrorCode = 1 Then
+            If myRMP.ErrorCode = Rs485_Modbus_Protocol.ErrCodes.NO_ANSWER Then
                 UpdateStatus("No Answer")
                 lblComState.Text = myRMP.GetErrorMessage
             Else
@@ -549,7 +549,7 @@ Partial Public Class Form1
                     End If
                     listDisplayReadings.Items.Remove(sCounterAlias)
                     'Update Counter List
-                    UpdateCountersXml(0, sCounterAlias, "", rbtnChipRs485.Checked, "")
+                    UpdateCountersXml(XML_REMOVE, sCounterAlias, "", rbtnChipRs485.Checked, "")
                     'USe the same mechanism used at startup to initialize the counter
                     Call FillInCounterLists()
                     'Disable the Set Modbus Address Panel

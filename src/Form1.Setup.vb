@@ -392,7 +392,7 @@ Partial Public Class Form1
 
         CleanUpCounterPage()
         UpdateStatus("Ready")
-        SetCPanelControls(0, False, True, False, False)
+        SetCPanelControls(CPANEL_NEW, False, True, False, False)
 
         ' Builds one CSV header for each of the four counter types; sStorageHeaders needs at least
         ' four slots. An empty quantity name ends the list. For example, quantities "V " and "A"
