@@ -55,7 +55,7 @@ Public Class Rs485_Modbus_Protocol
     Public Enum CounterTypes As Integer
         ''' <summary>
         ''' Values index typeEngArray and typeItArray, and CT_ERROR (4) selects the unidentified
-        ''' text. ParseDataRs485 assigns these as plain numbers.
+        ''' text.
         ''' </summary>
         SINGLE_ENERGY = 0
         SINGLE_MULTI
@@ -171,7 +171,7 @@ Public Class Rs485_Modbus_Protocol
     Private cReadAddress As Byte
 
     ' Array of read values
-    Private sValues(&H64) As String
+    Private sValues(MAX_VALUES) As String
     ''' <summary>
     ''' Holds the ID of the last request. The reply's address or ID field must equal it.
     ''' </summary>
@@ -1195,7 +1195,7 @@ Public Class Rs485_Modbus_Protocol
 
         ' nLength is an end index, not a count: pairs are read from nStart up to nLength - 1. The
         ' result holds one byte per pair.
-        Dim MyHexFrame((nLength / 2) + 1 - 1) As Byte
+        Dim MyHexFrame(nLength / 2) As Byte
         Dim nIndex, i As Integer
 
         nIndex = 0
@@ -1228,7 +1228,7 @@ Public Class Rs485_Modbus_Protocol
 
         ' bWaitRsp is True after a write or command, where only an acknowledge is expected. It is
         ' False after a poll, whose values are decoded into sValues.
-        Dim bReval As Boolean
+        Dim bRetVal As Boolean
 
         Try
             ' Leggo quantità (risposta ack)
@@ -1241,15 +1241,15 @@ Public Class Rs485_Modbus_Protocol
             End If
 
             If Protocol = Protocols.RS485 Then
-                bReval = ParseDataRs485()
+                bRetVal = ParseDataRs485()
                 RaiseEvent MsgReceived(myBuffer, nRead, False)
 
             ElseIf Protocol = Protocols.OLD_RS485 Then
-                bReval = ParseDataOldRs485()
+                bRetVal = ParseDataOldRs485()
                 RaiseEvent MsgReceived(myBuffer, nRead, False)
 
             ElseIf Protocol = Protocols.MODBUS_RTU Then
-                bReval = ParseDataModbus(bWaitRsp)
+                bRetVal = ParseDataModbus(bWaitRsp)
                 RaiseEvent MsgReceived(myBuffer, nRead, True)
 
             ElseIf Protocol = Protocols.MODBUS_ASCII Then
@@ -1257,10 +1257,10 @@ Public Class Rs485_Modbus_Protocol
                 ' myBuffer and nRead with the decoded bytes. In this order the event shows the raw
                 ' ASCII characters.
                 RaiseEvent MsgReceived(myBuffer, nRead, False)
-                bReval = ParseDataModbus(bWaitRsp)
+                bRetVal = ParseDataModbus(bWaitRsp)
 
             ElseIf Protocol = Protocols.CONFIG Then
-                bReval = ParseDataConfig()
+                bRetVal = ParseDataConfig()
                 RaiseEvent MsgReceived(myBuffer, nRead, False)
 
             Else
@@ -1272,10 +1272,10 @@ Public Class Rs485_Modbus_Protocol
             ' An exception during read or parse only sets the message text. ErrorCode, CounterType
             ' and RecordCount keep their earlier values.
             _ReadErrorMessage = "Error: " & Exc.Message
-            bReval = False
+            bRetVal = False
         End Try
 
-        Return bReval
+        Return bRetVal
 
     End Function
     ''' <summary>
@@ -1296,25 +1296,25 @@ Public Class Rs485_Modbus_Protocol
         Else
             'Se il contatore è di nuovo tipo: scelgo l'ordinamento in base al tipo
             Select Case _CounterType
-                Case 0
+                Case CounterTypes.SINGLE_ENERGY
                     ' Mono energy
                     If nIndex <= orderSingleEnergy.Length - 1 Then
                         nLov = orderSingleEnergy(nIndex)
                     End If
-                Case 1
+                Case CounterTypes.SINGLE_MULTI
                     'Index parte da zero!!
                     If nIndex <= orderSingleMulti.Length - 1 Then
                         nLov = orderSingleMulti(nIndex)
                     End If
 
-                Case 2
+                Case CounterTypes.THREE_ENERGY
                     ' Three energy
                     'Ordine crescente
                     If nIndex <= RTU_RESET_CMD Then 'andando giù no serial number (lascio xchè uguale ovunque)
                         nLov = nIndex
                     End If
 
-                Case 3
+                Case CounterTypes.THREE_MULTI
                     ' Three multi
                     'Ordine crescente
                     If nIndex <= 60 Then
@@ -1359,7 +1359,7 @@ Public Class Rs485_Modbus_Protocol
     ''' </summary>
     Private Function ModbusRtuCrc(ByVal Frame() As Byte, ByVal nLength As Integer) As Integer
 
-        Dim nCrc, LsbCrc, Temp As Integer
+        Dim nCrc, LsbCrc As Integer
 
         nCrc = &HFFFF
 
@@ -1367,8 +1367,7 @@ Public Class Rs485_Modbus_Protocol
         For i = 0 To nLength - 1
             nCrc = nCrc Xor Frame(i)
             For n = 0 To 7
-                Temp = nCrc
-                LsbCrc = Temp And &H1
+                LsbCrc = nCrc And &H1
                 nCrc = nCrc >> 1
                 If LsbCrc = 1 Then nCrc = nCrc Xor &HA001
             Next
@@ -1391,8 +1390,6 @@ Public Class Rs485_Modbus_Protocol
 
     End Function
     Private Function ParseDataModbus(ByVal bWaitRsp As Boolean) As Boolean
-
-        Dim sb As New System.Text.StringBuilder()
 
         Dim nLrc, nCrc As Integer
         Dim myHexFrame(3) As Byte
@@ -1569,7 +1566,7 @@ Public Class Rs485_Modbus_Protocol
                 ' Lascio il valore compreso lo strumento proibito
                 'Rd di 2 byte
                 'Ofs 13
-                nStart = 43
+                nStart = RTU_FIRST_VALUE
 
                 ' The header reply is the first block of a poll. It carries the device type at
                 ' byte 3, firmware at 5, overflow at 7, tariff at 9 to 12 and the value format at
@@ -1590,12 +1587,12 @@ Public Class Rs485_Modbus_Protocol
                     ' ParseDataRs485 does for its value 2.
                     sValues(2) = CInt(nFloat) + 1
                 Else
-                    Dim nDee As Integer = 0
+                    Dim nHexIndex As Integer = 0
                     For i = 9 To 12
                         If nRtuFormat = 1 Then
-                            sDwordHex(nDee) = _
+                            sDwordHex(nHexIndex) = _
                                 IIf(myBuffer(i).ToString("X").Length = 1, "0", "") & myBuffer(i).ToString("X")
-                            nDee += 1
+                            nHexIndex += 1
                         End If
                     Next i
                     ' Format 1 tariff uses the same word swap, divided by 10000, plus 1. Example:
@@ -1681,7 +1678,7 @@ Public Class Rs485_Modbus_Protocol
                         Else
                             'QW = 4 word
                             'aa bb cc dd = (ff ee gg hh)
-                            nBigInt = CLng(Convert.ToInt64(sDwordHex(1) & sDwordHex(0) & sDwordHex(3) & sDwordHex(2), 16)) * 1000000000
+                            nBigInt = Convert.ToInt64(sDwordHex(1) & sDwordHex(0) & sDwordHex(3) & sDwordHex(2), 16) * 1000000000
                             ' QW: the first four bytes form the high part, which is multiplied by
                             ' 1,000,000,000. The last four bytes form the low part. Both are
                             ' word-swapped as for DW, and the sum is divided by 10000. Example: 00
@@ -1727,18 +1724,18 @@ Public Class Rs485_Modbus_Protocol
         Dim i As Integer
         Dim sb As New System.Text.StringBuilder()
         Dim nValueCount As Integer
-        Dim nIndelta As Integer
+        Dim nFieldIndex As Integer
 
         nValueCount = 0
-        nIndelta = 0
+        nFieldIndex = 0
         For i = 0 To nRead - 1
 
             ' Find first delimiter
             If ChrW(myBuffer(i)) = "#" Then
-                If nIndelta = 0 Then
+                If nFieldIndex = 0 Then
 
                     ' ID Count
-                    nIndelta = 2
+                    nFieldIndex = 2
                     If sRspPollID <> sb.ToString() Then
                         SetError(ErrCodes.INVALID_ID_RESPONSE)
                         Return False
@@ -1787,11 +1784,11 @@ Public Class Rs485_Modbus_Protocol
         Dim i As Integer
         Dim sb As New System.Text.StringBuilder()
         Dim nValueCount As Integer
-        Dim nIndelta As Integer
+        Dim nFieldIndex As Integer
         Dim sType As String
 
         nValueCount = 0
-        nIndelta = 0
+        nFieldIndex = 0
         For i = 0 To nRead - 1
 
             'N.B:per la vecchia versione:
@@ -1804,18 +1801,18 @@ Public Class Rs485_Modbus_Protocol
 
             ' Find first delimiter
             If ChrW(myBuffer(i)) = "#" Then
-                If nIndelta = 0 Then
+                If nFieldIndex = 0 Then
 
                     ' ID Count
-                    nIndelta = 1
+                    nFieldIndex = 1
                     If sRspPollID <> sb.ToString() Then
                         SetError(ErrCodes.INVALID_ID_RESPONSE)
                         Return False
                     End If
 
-                ElseIf nIndelta = 1 Then
+                ElseIf nFieldIndex = 1 Then
 
-                    nIndelta = 2
+                    nFieldIndex = 2
                     'then--> instrument type is always sent
                     sType = sb.ToString()
                     ' The second field is the device type, coded as in the Modbus header. "0"
@@ -1823,29 +1820,29 @@ Public Class Rs485_Modbus_Protocol
                     If sType = "0" Then
                         '"Nessuna comunicazione IR
                         'trasparent!!!!
-                        _CounterType = 4
+                        _CounterType = CounterTypes.CT_ERROR
                         SetError(ErrCodes.NO_IR_COMMUNICATION)
                         Return False
 
                     ElseIf sType = "1" Then
                         'Tre fasi completo
-                        _CounterType = 3
+                        _CounterType = CounterTypes.THREE_MULTI
 
                     ElseIf sType = "2" Then
                         'Tre fasi energetico
-                        _CounterType = 2
+                        _CounterType = CounterTypes.THREE_ENERGY
 
                     ElseIf sType = "3" Then
                         'Mono fase completo
-                        _CounterType = 1
+                        _CounterType = CounterTypes.SINGLE_MULTI
 
                     ElseIf sType = "4" Then
                         'Mono fase energetico
-                        _CounterType = 0
+                        _CounterType = CounterTypes.SINGLE_ENERGY
 
                     Else
                         ' Errore
-                        _CounterType = 4
+                        _CounterType = CounterTypes.CT_ERROR
                         SetError(ErrCodes.INVALID_DEVICE_TYPE)
                         Return False
 
