@@ -92,7 +92,7 @@ Public Class client
             'handle any additional incoming bytes.
             If RecBytes <= 0 Then
                 mySessionTimer.Stop()
-                If (CDbl(TcpPort) = 4766) Then
+                If (nTcpPort = 4766) Then
                     RaiseEvent Disconnected(Me, "Client Disconnected (" & sRemoteIPAddress & ":" & nRemotePort & ")")
                 Else
                     RaiseEvent Disconnected(Me, "Lan Coupler Disconnected (" & sRemoteIPAddress & ":" & nRemotePort & ")")
@@ -113,7 +113,7 @@ Public Class client
         Catch ex As Exception
             'An error has occured: report the disconnection and close the socket.
             mySessionTimer.Stop()
-            If (CDbl(TcpPort) = 4766) Then
+            If (nTcpPort = 4766) Then
                 RaiseEvent Disconnected(Me, "Client Disconnected (" & sRemoteIPAddress & ":" & nRemotePort & ")")
             Else
                 RaiseEvent Disconnected(Me, "Lan Coupler Disconnected (" & sRemoteIPAddress & ":" & nRemotePort & ")")

@@ -392,16 +392,16 @@ Partial Public Class Form1
     Private Sub ReadingTimeout(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
 
         Dim sCounter As String
-        Dim sCntType As String
+        Dim sCounterID As String
         Dim nCounter, nTypeCounter, nCounts As Integer
         Dim sLineForFile As String = Nothing
 
         If nPollIndex >= listDisplayReadings.Items.Count Then nPollIndex = 0
         sCounter = CType(listDisplayReadings.Items(nPollIndex), String)
-        sCntType = CType(myHashPoll(sCounter), String)
+        sCounterID = CType(myHashPoll(sCounter), String)
         ' Read stays disabled during the bus exchange and is re-enabled below whatever the result.
         btnRead.Enabled = False
-        If myRMP.Poll(sCntType) Then
+        If myRMP.Poll(sCounterID) Then
             lblComState.Text = ""
             TabControl1.Refresh()
             nTypeCounter = myRMP.CounterType
@@ -736,9 +736,9 @@ Partial Public Class Form1
             Cursor.Current = Cursors.WaitCursor
             TabControl1.Refresh()
             If myRMP.OpenComPort(listCOMPort.SelectedIndex, listCOMBaudRate.Text, listCOMParity.Text, listCOMStopBits.Text) Then
-                ' The counter type is looked up by the alias chosen in the command list; the bus
+                ' The counter's ID is looked up by the alias chosen in the command list; the bus
                 ' protocol comes from the command tab options, not from the poll tab.
-                Dim sCounterType As String = CStr(myHashCounters.Item(listCmdCounters.Text))
+                Dim sCounterID As String = CStr(myHashCounters.Item(listCmdCounters.Text))
                 If rbtnCountersRs485.Checked Then
                     myRMP.Protocol = Rs485_Modbus_Protocol.Protocols.RS485
                 ElseIf rbtnCountersModbusRTU.Checked Then
@@ -747,7 +747,7 @@ Partial Public Class Form1
                     myRMP.Protocol = Rs485_Modbus_Protocol.Protocols.MODBUS_ASCII
                 End If
 
-                If myRMP.ResetEnergyCounters(sCounterType, chkActive.Checked, chkReactive.Checked) Then
+                If myRMP.ResetEnergyCounters(sCounterID, chkActive.Checked, chkReactive.Checked) Then
                     MsgBox(myMsg.GetString(1), MsgBoxStyle.Information)
                 Else
                     MsgBox(myRMP.GetErrorMessage, MsgBoxStyle.Critical)

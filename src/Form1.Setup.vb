@@ -223,7 +223,6 @@ Partial Public Class Form1
 
     Private Sub myTest()
         Dim bytes(3) As Byte                ' The byte array which will receive the reading
-        Dim nOffset As Integer              ' The offset which represents the starting byte of the reading
         Dim itmp32 As Integer
         Dim stmp As String
 
