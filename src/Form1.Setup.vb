@@ -277,7 +277,7 @@ Partial Public Class Form1
         Dim sLanguage As String
         Dim i, j As Integer
         Dim myRegistry As RegistryKey
-        Dim snomefile As String
+        Dim sCustomer As String
 
         sLanguage = Application.CurrentCulture.Name
 
@@ -301,10 +301,10 @@ Partial Public Class Form1
             End If
 
             ' Get logo depending on current user
-            snomefile = CStr(myRegistry.GetValue("Customer"))
+            sCustomer = CStr(myRegistry.GetValue("Customer"))
             ' Picks the logo from the Customer value. Only the all lower-case or capitalised
             ' spellings match; any other value shows no logo.
-            Select Case snomefile
+            Select Case sCustomer
                 Case "Dordanor", "dordanor"
                     picDordanor.Visible = True
                 Case "alsara", "Alsara"
